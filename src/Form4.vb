@@ -232,4 +232,20 @@ L1:
             Application.DoEvents()
         Next
     End Sub
+    ''' <summary>
+    ''' Notes each diff file's last write time in ListView6, paired by index with ListView8.
+    ''' </summary>
+    Sub CheckTimeStamp2()
+        emailhandler = 2
+        For Each item As ListViewItem In ListView8.Items
+            ListView6.Items.Add(IntegrityCheck(path2 & item.Text & ".csv"))
+        Next
+    End Sub
+    ''' <summary>
+    ''' Starts WinSCP on the stored site "diffs" to refresh path2, without waiting for it.
+    ''' </summary>
+    Sub Runwinscpdiffs()
+        emailhandler = 1
+        Process.Start("winscp", "/command ""open diffs"" ""synchronize local " & path2 & " /full_dump_diffs"" ""exit""")
+    End Sub
 End Class
