@@ -100,10 +100,10 @@ Public Class Form4
                         End If
                         vara += 1
                     End If
-                    ' Runs when the index reaches the last position. With 15 items, that is index
-                    ' 14. The header workbook is copied into the timed folder, opened there, and
+                    ' Runs once the last file is handled, when the index reaches the item count
+                    ' (15). The header workbook is copied into the timed folder, opened there, and
                     ' then the copy is deleted.
-                    If vara = ListView8.Items.Count - 1 Then
+                    If vara = ListView8.Items.Count Then
                         My.Computer.FileSystem.CopyFile("C:\Users\feedadmin\Desktop\Stuffs\Column_Header_diff.xlsm", path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm", True)
                         xlsWorkBook = xlsApp.Workbooks.Open(path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm")
                         My.Computer.FileSystem.DeleteFile(path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm")
@@ -134,7 +134,7 @@ Public Class Form4
                         End If
                         ctr += 1
                     End If
-                    If ctr = ListView8.Items.Count - 1 Then
+                    If ctr = ListView8.Items.Count Then
                         My.Computer.FileSystem.CopyFile("C:\Users\feedadmin\Desktop\Stuffs\Column_Header_diff.xlsm", path & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm", True)
                         xlsWorkBook = xlsApp.Workbooks.Open(path & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm")
                         My.Computer.FileSystem.DeleteFile(path & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm")
