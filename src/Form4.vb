@@ -101,13 +101,16 @@ Public Class Form4
                         vara += 1
                     End If
                     ' Runs once the last file is handled, when the index reaches the item count
-                    ' (15). The header workbook is copied into the timed folder, opened there, and
-                    ' then the copy is deleted.
+                    ' (15). The header workbook is copied into the timed folder, opened there in a new
+                    ' Excel, closed, and then the copy is deleted and that Excel quit.
                     If vara = ListView8.Items.Count Then
                         My.Computer.FileSystem.CopyFile("C:\Users\feedadmin\Desktop\Stuffs\Column_Header_diff.xlsm", path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm", True)
+                        xlsApp = CreateObject("Excel.Application")
                         xlsWorkBook = xlsApp.Workbooks.Open(path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm")
+                        xlsWorkBook.Close(False)
                         My.Computer.FileSystem.DeleteFile(path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm")
                         xlsApp.DisplayAlerts = True
+                        xlsApp.Quit()
                     End If
                 Loop Until ListView8.Items.Item(vara).Text = ""
             Else
@@ -136,9 +139,12 @@ Public Class Form4
                     End If
                     If ctr = ListView8.Items.Count Then
                         My.Computer.FileSystem.CopyFile("C:\Users\feedadmin\Desktop\Stuffs\Column_Header_diff.xlsm", path & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm", True)
+                        xlsApp = CreateObject("Excel.Application")
                         xlsWorkBook = xlsApp.Workbooks.Open(path & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm")
+                        xlsWorkBook.Close(False)
                         My.Computer.FileSystem.DeleteFile(path & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm")
                         xlsApp.DisplayAlerts = True
+                        xlsApp.Quit()
                     End If
                 Loop Until ListView8.Items.Item(ctr).Text = ""
 

@@ -5,10 +5,19 @@
 <ProgId("Excel.Application")>
 Public Class Application
     Public Property DisplayAlerts As Boolean
-    Public ReadOnly Property Workbooks As New Workbooks
+    Private ReadOnly books As New Workbooks
+    Private ended As Boolean
 
-    ' Leaves the object usable: Form4 opens the header workbook on it after Quit.
+    ' As with Excel, whose process ends on Quit, an instance that has quit can't be used.
+    Public ReadOnly Property Workbooks As Workbooks
+        Get
+            If ended Then Throw New COMException("The RPC server is unavailable.")
+            Return books
+        End Get
+    End Property
+
     Public Sub Quit()
+        ended = True
     End Sub
 End Class
 
@@ -41,6 +50,10 @@ Public Class Workbook
             Return sheetsByName(name)
         End Get
     End Property
+
+    Public Sub Close(Optional SaveChanges As Boolean = False)
+        If SaveChanges Then Save()
+    End Sub
 
     Public Sub Save()
         For Each sheet In sheetsByName.Values
