@@ -40,13 +40,14 @@ Public Class Form4
             ' These numbers pick the step named in the error email. 3 means "Integrity Check", and
             ' 4 asks FormClosing to relaunch the program.
             emailhandler = 1
+            totaltime = 0
             ListView6.Items.Clear()
             CheckTimeStamp2()
             wait2(5)
             Runwinscpdiffs()
             wait2(5)
-            ' Leaves when no winscp process remains. While one is still running, it leaves only if
-            ' totaltime is between 61 and 359, and otherwise waits in 5 s steps.
+            ' Leaves when no winscp process remains. While one is still running, it waits in 5 s
+            ' steps and leaves once totaltime, counted from this cycle's start, passes 60.
             Do While (True)
                 Dim MyProcess() As Process = Process.GetProcessesByName("winscp")
                 If MyProcess.Count > 0 Then
@@ -54,6 +55,7 @@ Public Class Form4
                         Exit Do
                     Else
                         wait2(5)
+                        totaltime += 5
                     End If
                 Else
                     Exit Do
@@ -160,7 +162,7 @@ L0:
         emailhandler = 4
         Application.Exit()
 L1:
-        ' Counts Timer1 ticks that reach this line. It never resets while the process lives.
+        ' Counts Timer1 ticks that reach this line. Each cycle sets it back to 0.
         totaltime += 1
     End Sub
 

@@ -29,8 +29,8 @@ Public Class ProgramTests
         End Using
     End Function
 
-    Private Sub Launch(Optional faked As Boolean = False)
-        Dim clock = If(faked, "NO_FAKE_STAT=1 FAKETIME_DONT_FAKE_MONOTONIC=1 exec faketime -f '@2026-12-15 14:34:50' ", "exec ")
+    Private Sub Launch(Optional faked As Boolean = False, Optional speed As String = "")
+        Dim clock = If(faked, "NO_FAKE_STAT=1 FAKETIME_DONT_FAKE_MONOTONIC=1 exec faketime -f '@2026-12-15 14:34:50" & speed & "' ", "exec ")
         start = Bash(clock & "'" & Root & "/stubs/start' . > out.log 2>&1")
     End Sub
 
@@ -52,7 +52,7 @@ Public Class ProgramTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Sh("pkill -x Notepad")
+        Sh("pkill -x Notepad; pkill -x winscp")
         start?.WaitForExit(30000)
         WaitFor(Function() Running() = "", 30)
         Directory.Delete(folder, True)
@@ -93,6 +93,17 @@ Public Class ProgramTests
         Assert.False(IO.File.Exists(Path.Combine(folder, timed & "pk_product_diff.csv")))
         Assert.False(IO.File.Exists(Path.Combine(folder, timed & "Column_Header_diff.xlsm")))
         Assert.Empty(Directory.GetFileSystemEntries(folder, Feed & other & "*"))
+    End Sub
+
+    <Fact>
+    Public Sub CycleGoesOnAMinuteAfterWinscpHangs()
+        Launch(faked:=True, speed:=" x10")
+        WaitFor(Function() Read("mail.log").Contains("Scheduled Full Refresh"))
+        Directory.CreateDirectory(Path.Combine(folder, "hang"))
+        IO.File.Copy("/bin/sleep", Path.Combine(folder, "hang/winscp"))
+        IO.File.WriteAllText(Path.Combine(folder, "bin/winscp"), "#!/bin/sh" & vbLf & "exec '" & folder & "/hang/winscp' 3600" & vbLf)
+        ' A cycle that starts more than six minutes after the program, at 14:45:05.
+        WaitFor(Function() Regex.IsMatch(Read("out.log"), "Excel opened .*\\0(24[5-9]|25\d) PM\\Column_Header_diff\.xlsm"), 150)
     End Sub
 
     <Fact>
