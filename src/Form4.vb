@@ -67,23 +67,23 @@ Public Class Form4
             xlsWorkBook = xlsApp.Workbooks.Open("C:\Users\feedadmin\Desktop\Stuffs\Logs.csv", ReadOnly:=True)
             xlsWorkSheet = xlsWorkBook.Sheets("Logs")
             Dim xlsCell As Excel.Range = xlsWorkSheet.Cells(1, 1)
-            Dim l = xlsCell.Value
+            Dim flag = xlsCell.Value
 
             xlsApp.Workbooks.Close()
             xlsApp.Quit()
             ' "Started" in A1 sends changed files to the backtrack folder (path3). Any other value
             ' sends them to path.
-            If l = "Started" Then
+            If flag = "Started" Then
                 ' From here on, errors no longer jump to L0, so copy and workbook failures send no
                 ' email and cause no restart.
                 On Error Resume Next
-                Dim vara As Integer = 0
+                Dim ctr As Integer = 0
                 Do
                     ' ListView8 and ListView6 are paired by index. A file is copied only when its
                     ' IntegrityCheck result differs from the ListView6 text at the same position.
-                    Dim filee As String = IntegrityCheck("C:\Users\feedadmin\Desktop\MYSQL_Data_Feed\full_dump_diffs\" & ListView8.Items.Item(vara).Text & ".csv")
-                    If ListView6.Items.Item(vara).Text = filee Then
-                        vara += 1
+                    Dim lastUpdate As String = IntegrityCheck("C:\Users\feedadmin\Desktop\MYSQL_Data_Feed\full_dump_diffs\" & ListView8.Items.Item(ctr).Text & ".csv")
+                    If ListView6.Items.Item(ctr).Text = lastUpdate Then
+                        ctr += 1
                     Else
                         If Directory.Exists(path3 & Format(Now, "MMddyy")) = False Then
                             On Error Resume Next
@@ -93,19 +93,19 @@ Public Class Form4
                             ' AM/PM. For example, the "mm tt" part at 2:35 PM is "35 PM".
                             filestructure = path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt")
                             System.IO.Directory.CreateDirectory(filestructure)
-                            My.Computer.FileSystem.CopyFile(path2 & ListView8.Items.Item(vara).Text & ".csv", path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\" & ListView8.Items.Item(vara).Text & ".csv", True)
+                            My.Computer.FileSystem.CopyFile(path2 & ListView8.Items.Item(ctr).Text & ".csv", path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\" & ListView8.Items.Item(ctr).Text & ".csv", True)
                         Else
                             On Error Resume Next
                             Dim filestructure As String = path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt")
                             System.IO.Directory.CreateDirectory(filestructure)
-                            My.Computer.FileSystem.CopyFile(path2 & ListView8.Items.Item(vara).Text & ".csv", path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\" & ListView8.Items.Item(vara).Text & ".csv", True)
+                            My.Computer.FileSystem.CopyFile(path2 & ListView8.Items.Item(ctr).Text & ".csv", path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\" & ListView8.Items.Item(ctr).Text & ".csv", True)
                         End If
-                        vara += 1
+                        ctr += 1
                     End If
                     ' Runs once the last file is handled, when the index reaches the item count
                     ' (15). The header workbook is copied into the timed folder, opened there in a new
                     ' Excel, closed, and then the copy is deleted and that Excel quit.
-                    If vara = ListView8.Items.Count Then
+                    If ctr = ListView8.Items.Count Then
                         My.Computer.FileSystem.CopyFile("C:\Users\feedadmin\Desktop\Stuffs\Column_Header_diff.xlsm", path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm", True)
                         xlsApp = CreateObject("Excel.Application")
                         xlsWorkBook = xlsApp.Workbooks.Open(path3 & Format(Now, "MMddyy") & "\" & AddZero(Minus12(TimeOfDay.Hour)) & Format(Now, "mm tt") & "\Column_Header_diff.xlsm")
@@ -114,13 +114,13 @@ Public Class Form4
                         xlsApp.DisplayAlerts = True
                         xlsApp.Quit()
                     End If
-                Loop Until ListView8.Items.Item(vara).Text = ""
+                Loop Until ListView8.Items.Item(ctr).Text = ""
             Else
                 On Error Resume Next
                 Dim ctr As Integer = 0
                 Do
-                    Dim file As String = IntegrityCheck("C:\Users\feedadmin\Desktop\MYSQL_Data_Feed\full_dump_diffs\" & ListView8.Items.Item(ctr).Text & ".csv")
-                    If ListView6.Items.Item(ctr).Text = file Then
+                    Dim lastUpdate As String = IntegrityCheck("C:\Users\feedadmin\Desktop\MYSQL_Data_Feed\full_dump_diffs\" & ListView8.Items.Item(ctr).Text & ".csv")
+                    If ListView6.Items.Item(ctr).Text = lastUpdate Then
                         ctr += 1
                     Else
                         If Directory.Exists(path & Format(Now, "MMddyy")) = False Then
@@ -220,9 +220,9 @@ L1:
         xlsWorkBook = xlsApp.Workbooks.Open("C:\Users\feedadmin\Desktop\Stuffs\Logs.csv")
         xlsWorkSheet = xlsWorkBook.Sheets("Logs")
         Dim xlsCell As Excel.Range = xlsWorkSheet.Cells(1, 1)
-        Dim l = xlsCell.Value
+        Dim flag = xlsCell.Value
 
-        If l = "Started" Then
+        If flag = "Started" Then
             xlsWorkSheet.Cells(1, 1) = "No"
         End If
         xlsWorkBook.Save()
