@@ -33,7 +33,7 @@ Public Class Form4
     End Sub
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
-        On Error GoTo L0
+        On Error GoTo SendErrorAndRestart
         ' And binds tighter than Or, so this is true only at second 5 of minutes 0, 5, 10 … 55.
         ' With a 1000 ms interval, that is one tick every five minutes.
         If Minute(Now()) = 5 And Second(Now()) = 5 Or Minute(Now()) = 10 And Second(Now()) = 5 Or Minute(Now()) = 15 And Second(Now()) = 5 Or Minute(Now()) = 20 And Second(Now()) = 5 Or Minute(Now()) = 25 And Second(Now()) = 5 Or Minute(Now()) = 30 And Second(Now()) = 5 Or Minute(Now()) = 35 And Second(Now()) = 5 Or Minute(Now()) = 40 And Second(Now()) = 5 Or Minute(Now()) = 45 And Second(Now()) = 5 Or Minute(Now()) = 50 And Second(Now()) = 5 Or Minute(Now()) = 55 And Second(Now()) = 5 Or Minute(Now()) = 0 And Second(Now()) = 5 Then
@@ -74,8 +74,8 @@ Public Class Form4
             ' "Started" in A1 sends changed files to the backtrack folder (path3). Any other value
             ' sends them to path.
             If flag = "Started" Then
-                ' From here on, errors no longer jump to L0, so copy and workbook failures send no
-                ' email and cause no restart.
+                ' From here on, errors no longer jump to SendErrorAndRestart, so copy and workbook
+                ' failures send no email and cause no restart.
                 On Error Resume Next
                 Dim ctr As Integer = 0
                 Do
@@ -154,14 +154,14 @@ Public Class Form4
             End If
         End If
         Label1.Text = Format(Now, "h:mm:ss tt")
-        GoTo L1
+        GoTo CountTick
 ' Sends the alert, then marks emailhandler as 4 so that closing the form starts the executable
 ' again.
-L0:
+SendErrorAndRestart:
         SendErrorEmail2()
         emailhandler = 4
         Application.Exit()
-L1:
+CountTick:
         ' Counts Timer1 ticks that reach this line. Each cycle sets it back to 0.
         totaltime += 1
     End Sub
