@@ -200,8 +200,7 @@ CountTick:
     ''' </summary>
     Private Sub Form4_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If emailhandler = 4 Then
-            Dim startProcess As New Process()
-            startProcess = System.Diagnostics.Process.Start("C:\Users\feedadmin\Desktop\Stuffs\old\Full_dump_diffs.exe", "")
+            Process.Start("C:\Users\feedadmin\Desktop\Stuffs\old\Full_dump_diffs.exe", "")
         End If
     End Sub
     Private Sub Form4_Resize(sender As Object, e As EventArgs) Handles Me.Resize
